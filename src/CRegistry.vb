@@ -102,6 +102,8 @@ Public Class CRegistry
                         objKey = Registry.Users.OpenSubKey(SubKey)
                     Case RootKey.HKEY_CURRENT_CONFIG
                         objKey = Registry.CurrentConfig.OpenSubKey(SubKey)
+                    Case RootKey.HKEY_CLASSES_ROOT
+                        objKey = Registry.ClassesRoot.OpenSubKey(SubKey)
                 End Select
             End If
             ' A string value such as "12" converts to 12; non-numeric text throws and is handled
@@ -133,6 +135,8 @@ Public Class CRegistry
                     objKey = Registry.Users.OpenSubKey(SubKey)
                 Case RootKey.HKEY_CURRENT_CONFIG
                     objKey = Registry.CurrentConfig.OpenSubKey(SubKey)
+                Case RootKey.HKEY_CLASSES_ROOT
+                    objKey = Registry.ClassesRoot.OpenSubKey(SubKey)
             End Select
             ' OpenSubKey returns Nothing for a missing key without throwing, so the fallback below
             ' runs only when opening raises an error such as refused access.

@@ -113,6 +113,15 @@ Public Class CRegistryTests
     End Sub
 
     <Fact>
+    Public Sub GetValueIntAndKeyExistsReachClassesRoot()
+        Dim SubKey As String = Fresh(RootKey.HKEY_CLASSES_ROOT, "ClassesRoot")
+        Reg.CreateKey(RootKey.HKEY_CLASSES_ROOT, SubKey)
+        Reg.SetValue(RootKey.HKEY_CLASSES_ROOT, SubKey, "Count", 5, False)
+        Assert.Equal(5, Reg.GetValueInt(RootKey.HKEY_CLASSES_ROOT, SubKey, "Count", -1))
+        Assert.True(Reg.KeyExists(RootKey.HKEY_CLASSES_ROOT, SubKey))
+    End Sub
+
+    <Fact>
     Public Sub MachineWideReadFallsBackToTheCurrentUser()
         Dim Plain As String = Fresh(RootKey.HKEY_LOCAL_MACHINE, "Fallback")
         Dim Matched As String = Fresh(RootKey.HKEY_LOCAL_MACHINE, "FallbackGameEx")
