@@ -236,10 +236,14 @@ Public Class CRegistry
                         objKey = Registry.ClassesRoot.OpenSubKey(SubKey, True)
                 End Select
             End If
+            ' A missing key gives Nothing without an exception; when CreateIfNotExist asks, it is
+            ' created in the hive the write goes to, and the write is tried again.
+            If objKey Is Nothing And CreateIfNotExist Then
+                If CreateKey(If(ForceCurrentUser, RootKey.HKEY_CURRENT_USER, Key), SubKey) Then Return SetValue(Key, SubKey, Item, Value, False)
+            End If
         Catch
             ' This branch runs only when opening throws, such as on refused access; a missing key
-            ' gives Nothing without an exception and the method ends with False below, so
-            ' CreateIfNotExist does not apply then.
+            ' is handled above.
             If Key = RootKey.HKEY_LOCAL_MACHINE Then
                 Try
                     ' The flag is set before the open is tried, so it stays set even if opening
@@ -272,7 +276,7 @@ Public Class CRegistry
         End Try
 
         Try
-            ' A missing key or a Nothing value writes nothing and returns False.
+            ' A missing key that was not created, or a Nothing value, writes nothing and returns False.
             If Not objKey Is Nothing And Not Value Is Nothing Then
                 ' The stored registry type follows the .NET type of Value, e.g. an Integer becomes
                 ' a DWORD and a String a string value.

@@ -122,6 +122,22 @@ Public Class CRegistryTests
     End Sub
 
     <Fact>
+    Public Sub SetValueCreatesAMissingKeyOnlyWhenAsked()
+        Dim SubKey As String = Fresh(RootKey.HKEY_CURRENT_USER, "Create")
+        Assert.False(Reg.SetValue(RootKey.HKEY_CURRENT_USER, SubKey, "Name", "new", False))
+        Assert.False(Reg.KeyExists(RootKey.HKEY_CURRENT_USER, SubKey))
+        Assert.True(Reg.SetValue(RootKey.HKEY_CURRENT_USER, SubKey, "Name", "new", True))
+        Assert.Equal("new", Reg.GetValueString(RootKey.HKEY_CURRENT_USER, SubKey, "Name", "default"))
+
+        Dim Forced As String = Fresh(RootKey.HKEY_CURRENT_USER, "CreateForced")
+        Fresh(RootKey.HKEY_LOCAL_MACHINE, "CreateForced")
+        Reg.ForceCurrentUser = True
+        Assert.True(Reg.SetValue(RootKey.HKEY_LOCAL_MACHINE, Forced, "Name", "forced", True))
+        Assert.Equal("forced", Reg.GetValueString(RootKey.HKEY_CURRENT_USER, Forced, "Name", "default"))
+        Assert.False(Reg.KeyExists(RootKey.HKEY_LOCAL_MACHINE, Forced))
+    End Sub
+
+    <Fact>
     Public Sub MachineWideReadFallsBackToTheCurrentUser()
         Dim Plain As String = Fresh(RootKey.HKEY_LOCAL_MACHINE, "Fallback")
         Dim Matched As String = Fresh(RootKey.HKEY_LOCAL_MACHINE, "FallbackGameEx")
