@@ -12,18 +12,19 @@ Public Class CRegistryTests
         Return SubKey
     End Function
 
+    Public Shared ReadOnly Property Hives As IEnumerable(Of Object())
+        Get
+            Return From Hive In [Enum].GetValues(GetType(RootKey)).Cast(Of RootKey)() Select New Object() {Hive}
+        End Get
+    End Property
+
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each Entry As Tuple(Of RootKey, String) In Used
             Reg.DeleteKey(Entry.Item1, Entry.Item2)
         Next
     End Sub
 
-    <Theory>
-    <InlineData(RootKey.HKEY_CURRENT_USER)>
-    <InlineData(RootKey.HKEY_LOCAL_MACHINE)>
-    <InlineData(RootKey.HKEY_CLASSES_ROOT)>
-    <InlineData(RootKey.HKEY_USERS)>
-    <InlineData(RootKey.HKEY_CURRENT_CONFIG)>
+    <Theory, MemberData(NameOf(Hives))>
     Public Sub GetValueStringReadsAStringValue(ByVal Hive As RootKey)
         Dim SubKey As String = Fresh(Hive, "GetValueString")
         Reg.CreateKey(Hive, SubKey)
@@ -31,6 +32,7 @@ Public Class CRegistryTests
         Assert.Equal("value", Reg.GetValueString(Hive, SubKey, "Name", "default"))
     End Sub
 
+    ' HKEY_CLASSES_ROOT is read in GetValueIntAndKeyExistsReachClassesRoot.
     <Theory>
     <InlineData(RootKey.HKEY_CURRENT_USER)>
     <InlineData(RootKey.HKEY_LOCAL_MACHINE)>
@@ -43,12 +45,7 @@ Public Class CRegistryTests
         Assert.Equal(42, Reg.GetValueInt(Hive, SubKey, "Count", -1))
     End Sub
 
-    <Theory>
-    <InlineData(RootKey.HKEY_CURRENT_USER)>
-    <InlineData(RootKey.HKEY_LOCAL_MACHINE)>
-    <InlineData(RootKey.HKEY_CLASSES_ROOT)>
-    <InlineData(RootKey.HKEY_USERS)>
-    <InlineData(RootKey.HKEY_CURRENT_CONFIG)>
+    <Theory, MemberData(NameOf(Hives))>
     Public Sub GetAllValueNameStringsListsTheValueNames(ByVal Hive As RootKey)
         Dim SubKey As String = Fresh(Hive, "GetAllValueNameStrings")
         Reg.CreateKey(Hive, SubKey)
@@ -59,6 +56,7 @@ Public Class CRegistryTests
         Assert.Equal(New String() {"First", "Second"}, Names)
     End Sub
 
+    ' HKEY_CLASSES_ROOT is read in GetValueIntAndKeyExistsReachClassesRoot.
     <Theory>
     <InlineData(RootKey.HKEY_CURRENT_USER)>
     <InlineData(RootKey.HKEY_LOCAL_MACHINE)>
@@ -71,12 +69,7 @@ Public Class CRegistryTests
         Assert.True(Reg.KeyExists(Hive, SubKey))
     End Sub
 
-    <Theory>
-    <InlineData(RootKey.HKEY_CURRENT_USER)>
-    <InlineData(RootKey.HKEY_LOCAL_MACHINE)>
-    <InlineData(RootKey.HKEY_CLASSES_ROOT)>
-    <InlineData(RootKey.HKEY_USERS)>
-    <InlineData(RootKey.HKEY_CURRENT_CONFIG)>
+    <Theory, MemberData(NameOf(Hives))>
     Public Sub CreateKeyCreatesTheKey(ByVal Hive As RootKey)
         Dim SubKey As String = Fresh(Hive, "CreateKey")
         Assert.True(Reg.CreateKey(Hive, SubKey))
@@ -84,12 +77,7 @@ Public Class CRegistryTests
         Assert.True(Reg.DeleteKey(Hive, SubKey))
     End Sub
 
-    <Theory>
-    <InlineData(RootKey.HKEY_CURRENT_USER)>
-    <InlineData(RootKey.HKEY_LOCAL_MACHINE)>
-    <InlineData(RootKey.HKEY_CLASSES_ROOT)>
-    <InlineData(RootKey.HKEY_USERS)>
-    <InlineData(RootKey.HKEY_CURRENT_CONFIG)>
+    <Theory, MemberData(NameOf(Hives))>
     Public Sub DeleteKeyRemovesTheKeyWithAllUnderIt(ByVal Hive As RootKey)
         Dim SubKey As String = Fresh(Hive, "DeleteKey")
         Reg.CreateKey(Hive, SubKey & "\Child")
@@ -99,12 +87,7 @@ Public Class CRegistryTests
         Assert.False(Reg.KeyExists(Hive, SubKey))
     End Sub
 
-    <Theory>
-    <InlineData(RootKey.HKEY_CURRENT_USER)>
-    <InlineData(RootKey.HKEY_LOCAL_MACHINE)>
-    <InlineData(RootKey.HKEY_CLASSES_ROOT)>
-    <InlineData(RootKey.HKEY_USERS)>
-    <InlineData(RootKey.HKEY_CURRENT_CONFIG)>
+    <Theory, MemberData(NameOf(Hives))>
     Public Sub SetValueWritesAValue(ByVal Hive As RootKey)
         Dim SubKey As String = Fresh(Hive, "SetValue")
         Reg.CreateKey(Hive, SubKey)
