@@ -54,6 +54,8 @@ Public Class CRegistry
                 End Try
             End If
             Return DefaultValue
+        Finally
+            If Not objKey Is Nothing Then objKey.Close()
         End Try
     End Function
 
@@ -83,6 +85,8 @@ Public Class CRegistry
             ' Nothing.
             Dim arr(-1) As String
             Return arr
+        Finally
+            If Not objKey Is Nothing Then objKey.Close()
         End Try
     End Function
 
@@ -119,6 +123,8 @@ Public Class CRegistry
                 End Try
             End If
             Return DefaultValue
+        Finally
+            If Not objKey Is Nothing Then objKey.Close()
         End Try
     End Function
 
@@ -150,12 +156,14 @@ Public Class CRegistry
                 End Try
             End If
             Return False
+        Finally
+            If Not objKey Is Nothing Then objKey.Close()
         End Try
     End Function
 
     'Opens the appropriate key and creates it if it doesn't exist yet
     Public Function CreateKey(ByVal Key As RootKey, ByVal SubKey As String) As Boolean
-        Dim objKey As RegistryKey
+        Dim objKey As RegistryKey = Nothing
         Try
             Select Case Key
                 Case RootKey.HKEY_CURRENT_USER
@@ -184,6 +192,8 @@ Public Class CRegistry
                 Catch e2 As Exception
                 End Try
             End If
+        Finally
+            If Not objKey Is Nothing Then objKey.Close()
         End Try
 
         Return False
@@ -218,9 +228,9 @@ Public Class CRegistry
 
         Dim objKey As RegistryKey = Nothing
         Try
-            ' Unlike the readers, this does not test for "gameex", so once the flag is set every
-            ' write goes to the current user's hive regardless of Key or subkey.
-            If ForceCurrentUser Then
+            ' Like the readers, once the flag is set writes to subkeys containing "gameex" go to the
+            ' current user's hive whatever Key says.
+            If ForceCurrentUser And InStr(LCase(SubKey), "gameex") > 0 Then
                 objKey = Registry.CurrentUser.OpenSubKey(SubKey, True)
             Else
                 Select Case Key
@@ -239,7 +249,7 @@ Public Class CRegistry
             ' A missing key gives Nothing without an exception; when CreateIfNotExist asks, it is
             ' created in the hive the write goes to, and the write is tried again.
             If objKey Is Nothing And CreateIfNotExist Then
-                If CreateKey(If(ForceCurrentUser, RootKey.HKEY_CURRENT_USER, Key), SubKey) Then Return SetValue(Key, SubKey, Item, Value, False)
+                If CreateKey(If(ForceCurrentUser And InStr(LCase(SubKey), "gameex") > 0, RootKey.HKEY_CURRENT_USER, Key), SubKey) Then Return SetValue(Key, SubKey, Item, Value, False)
             End If
         Catch
             ' This branch runs only when opening throws, such as on refused access; a missing key
@@ -266,6 +276,7 @@ Public Class CRegistry
                         Case RootKey.HKEY_CURRENT_CONFIG
                             objKey = Registry.CurrentConfig.OpenSubKey(SubKey, True)
                         Case RootKey.HKEY_CLASSES_ROOT
+                            objKey = Registry.ClassesRoot.OpenSubKey(SubKey, True)
                     End Select
                 Catch
                     Return False
@@ -293,6 +304,7 @@ Public Class CRegistry
             End Try
             Return False
         End Try
+        If Not objKey Is Nothing Then objKey.Close()
         Return False
     End Function
 End Class

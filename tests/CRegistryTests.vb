@@ -112,8 +112,8 @@ Public Class CRegistryTests
         Assert.True(Reg.SetValue(RootKey.HKEY_CURRENT_USER, SubKey, "Name", "new", True))
         Assert.Equal("new", Reg.GetValueString(RootKey.HKEY_CURRENT_USER, SubKey, "Name", "default"))
 
-        Dim Forced As String = Fresh(RootKey.HKEY_CURRENT_USER, "CreateForced")
-        Fresh(RootKey.HKEY_LOCAL_MACHINE, "CreateForced")
+        Dim Forced As String = Fresh(RootKey.HKEY_CURRENT_USER, "CreateForcedGameEx")
+        Fresh(RootKey.HKEY_LOCAL_MACHINE, "CreateForcedGameEx")
         Reg.ForceCurrentUser = True
         Assert.True(Reg.SetValue(RootKey.HKEY_LOCAL_MACHINE, Forced, "Name", "forced", True))
         Assert.Equal("forced", Reg.GetValueString(RootKey.HKEY_CURRENT_USER, Forced, "Name", "default"))
@@ -134,9 +134,14 @@ Public Class CRegistryTests
         Assert.Equal("user", Reg.GetValueString(RootKey.HKEY_LOCAL_MACHINE, Matched, "Name", "default"))
         Assert.True(Reg.ForceCurrentUser)
 
-        Assert.True(Reg.SetValue(RootKey.HKEY_LOCAL_MACHINE, Plain, "Written", "forced", False))
-        Assert.Equal("forced", Reg.GetValueString(RootKey.HKEY_CURRENT_USER, Plain, "Written", "default"))
-        Assert.False(Reg.KeyExists(RootKey.HKEY_LOCAL_MACHINE, Plain))
+        Assert.True(Reg.SetValue(RootKey.HKEY_LOCAL_MACHINE, Matched, "Written", "forced", False))
+        Assert.Equal("forced", Reg.GetValueString(RootKey.HKEY_CURRENT_USER, Matched, "Written", "default"))
+        Assert.False(Reg.KeyExists(RootKey.HKEY_LOCAL_MACHINE, Matched))
+
+        ' A subkey the readers do not match is written where it is read: in the machine-wide hive.
+        Reg.CreateKey(RootKey.HKEY_LOCAL_MACHINE, Plain)
+        Assert.True(Reg.SetValue(RootKey.HKEY_LOCAL_MACHINE, Plain, "Written", "machine", False))
+        Assert.Equal("machine", Reg.GetValueString(RootKey.HKEY_LOCAL_MACHINE, Plain, "Written", "default"))
     End Sub
 
     <Fact>
