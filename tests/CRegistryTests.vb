@@ -32,12 +32,7 @@ Public Class CRegistryTests
         Assert.Equal("value", Reg.GetValueString(Hive, SubKey, "Name", "default"))
     End Sub
 
-    ' HKEY_CLASSES_ROOT is read in GetValueIntAndKeyExistsReachClassesRoot.
-    <Theory>
-    <InlineData(RootKey.HKEY_CURRENT_USER)>
-    <InlineData(RootKey.HKEY_LOCAL_MACHINE)>
-    <InlineData(RootKey.HKEY_USERS)>
-    <InlineData(RootKey.HKEY_CURRENT_CONFIG)>
+    <Theory, MemberData(NameOf(Hives))>
     Public Sub GetValueIntReadsAnIntegerValue(ByVal Hive As RootKey)
         Dim SubKey As String = Fresh(Hive, "GetValueInt")
         Reg.CreateKey(Hive, SubKey)
@@ -56,12 +51,7 @@ Public Class CRegistryTests
         Assert.Equal(New String() {"First", "Second"}, Names)
     End Sub
 
-    ' HKEY_CLASSES_ROOT is read in GetValueIntAndKeyExistsReachClassesRoot.
-    <Theory>
-    <InlineData(RootKey.HKEY_CURRENT_USER)>
-    <InlineData(RootKey.HKEY_LOCAL_MACHINE)>
-    <InlineData(RootKey.HKEY_USERS)>
-    <InlineData(RootKey.HKEY_CURRENT_CONFIG)>
+    <Theory, MemberData(NameOf(Hives))>
     Public Sub KeyExistsTellsWhetherTheKeyIsThere(ByVal Hive As RootKey)
         Dim SubKey As String = Fresh(Hive, "KeyExists")
         Assert.False(Reg.KeyExists(Hive, SubKey))
@@ -93,15 +83,6 @@ Public Class CRegistryTests
         Reg.CreateKey(Hive, SubKey)
         Assert.True(Reg.SetValue(Hive, SubKey, "Name", "written", False))
         Assert.Equal("written", Reg.GetValueString(Hive, SubKey, "Name", "default"))
-    End Sub
-
-    <Fact>
-    Public Sub GetValueIntAndKeyExistsReachClassesRoot()
-        Dim SubKey As String = Fresh(RootKey.HKEY_CLASSES_ROOT, "ClassesRoot")
-        Reg.CreateKey(RootKey.HKEY_CLASSES_ROOT, SubKey)
-        Reg.SetValue(RootKey.HKEY_CLASSES_ROOT, SubKey, "Count", 5, False)
-        Assert.Equal(5, Reg.GetValueInt(RootKey.HKEY_CLASSES_ROOT, SubKey, "Count", -1))
-        Assert.True(Reg.KeyExists(RootKey.HKEY_CLASSES_ROOT, SubKey))
     End Sub
 
     <Fact>
