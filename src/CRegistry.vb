@@ -146,12 +146,12 @@ Public Class CRegistry
             End Select
             ' OpenSubKey returns Nothing for a missing key without throwing, so the fallback below
             ' runs only when opening raises an error such as refused access.
-            If Not CType(objKey, Object) Is Nothing Then Return True Else Return False
+            If Not objKey Is Nothing Then Return True Else Return False
         Catch e As Exception
             If Key = RootKey.HKEY_LOCAL_MACHINE Then
                 Try
                     objKey = Registry.CurrentUser.OpenSubKey(SubKey)
-                    If Not CType(objKey, Object) Is Nothing Then Return True Else Return False
+                    If Not objKey Is Nothing Then Return True Else Return False
                 Catch
                 End Try
             End If
