@@ -83,8 +83,7 @@ Public Class CRegistry
         Catch
             ' A zero-length array, so callers can loop over the result without checking for
             ' Nothing.
-            Dim arr(-1) As String
-            Return arr
+            Return New String() {}
         Finally
             If Not objKey Is Nothing Then objKey.Close()
         End Try
