@@ -21,9 +21,8 @@ Public Class CRegistry
         'This function reads the registry and returns a string based on the subkey parameter given
         Dim objKey As RegistryKey = Nothing
         Try
-            ' Once a machine-wide attempt has failed for a subkey containing "gameex" (matched
-            ' case-insensitively, e.g. "Software\GameEx"), reads of such subkeys go to the current
-            ' user's hive whatever Key says.
+            ' Once a machine-wide attempt has failed for a subkey that holds the word matched below
+            ' (in any case), reads of such subkeys go to the current user's hive whatever Key says.
             If ForceCurrentUser And InStr(LCase(SubKey), "gameex") > 0 Then
                 objKey = Registry.CurrentUser.OpenSubKey(SubKey)
             Else
@@ -227,7 +226,7 @@ Public Class CRegistry
 
         Dim objKey As RegistryKey = Nothing
         Try
-            ' Like the readers, once the flag is set writes to subkeys containing "gameex" go to the
+            ' Like the readers, once the flag is set writes to the subkeys they match go to the
             ' current user's hive whatever Key says.
             If ForceCurrentUser And InStr(LCase(SubKey), "gameex") > 0 Then
                 objKey = Registry.CurrentUser.OpenSubKey(SubKey, True)
